@@ -103,9 +103,9 @@ Public Class Parser
         Dim vRow As Integer
         vRow = _wsReplacement.Columns("A:A").Find(cBodyDomain).Row
         If vRow > 1 Then
-            ' Unlike Replacement, this compare is case-sensitive. Substitutions run in sheet
+            ' As in Replacement, this compare ignores case. Substitutions run in sheet
             ' order, so a later row acts on text already changed by earlier ones.
-            Do While _wsReplacement.Cells(vRow, 1).Text = cBodyDomain
+            Do While _wsReplacement.Cells(vRow, 1).Text.ToLower = cBodyDomain
                 _text = _text.Replace(_wsReplacement.Cells(vRow, 3).Text, _wsReplacement.Cells(vRow, 4).Text)
                 vRow = vRow + 1
             Loop
@@ -157,7 +157,7 @@ Public Class Parser
             aTmp = RegExpExtract(_wsData.Cells(aRow, cDateColumn).Text, i)
             If aTmp <> "" Then
                 vRegExpMatch = RegExpEval(aTmp)
-                If (vRegExpMatch.Count <> 0) Then _date = RegExpMatchToDate(vRegExpMatch, 0)
+                If (vRegExpMatch.Count > i) Then _date = RegExpMatchToDate(vRegExpMatch, i)
             End If
             Dim vDate1 As Date = _wsData.Cells(aRow, cDate1Column).Value
             Dim vDate2 As Date = _wsData.Cells(aRow, cDate2Column).Value
@@ -261,6 +261,35 @@ Public Class Parser
             End If
         End If
 
+        Return True
+    End Function
+
+    Public Function Parse(ByVal aText As String) As Boolean
+        Dim vRow As Integer
+
+        _text = aText
+        BodyReplacement()
+        _rowType = _wsData.Columns("A:A").Find(cTypeSign).Row
+        _rowName = 1
+
+        _match = False
+        _rowTemplate = FindFirstTemplate()
+        vRow = _rowTemplate
+        Do While IsTemplate(_rowTemplate)
+            _match = IsTemplateMatch(_rowTemplate)
+            If _match Then Exit Do
+            _rowTemplate = _rowTemplate + 1
+        Loop
+        If Not _match Then Return False
+
+        ' The new record goes below the templates and the records imported before it.
+        Do While _wsData.Cells(vRow, cSignColumn).Text <> ""
+            vRow = vRow + 1
+        Loop
+        TemplateCopy(_rowTemplate, vRow)
+        _wsData.Cells(vRow, cDateColumn) = _date
+        ProcessRow(vRow)
+        _lastRow = vRow
         Return True
     End Function
 
