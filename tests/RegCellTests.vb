@@ -82,6 +82,10 @@ Public Class RegCellTests
         Assert.Equal(#2/28/2026#, _data.Cells(5, 29).Value)
         Assert.Equal("", _data.Cells(6, 29).Text)
         Assert.Equal("euro", _data.Cells(5, 30).Value)
+        _workbook.Worksheets(3).Cells(4, 1) = ""
+        _data.Cells(4, 6) = ""
+        vParser.Parse(Notice("15 March 2026", "1"))
+        Assert.Equal({1.0, "EUR"}, {_data.Cells(7, 27).Value, _data.Cells(7, 30).Value})
     End Sub
 
     <Fact>
@@ -89,6 +93,9 @@ Public Class RegCellTests
         Dim vParser = NewParser()
         Assert.True(vParser.Parse(Notice("15 March 2026", "3,75").Replace("Payment notice", "Payment advice").Replace("Amount:", "Sum:")))
         Assert.Equal(3.75, _data.Cells(5, 27).Value)
+        _workbook.Worksheets(3).Cells(2, 1) = ""
+        _workbook.Worksheets(3).Cells(3, 1) = ""
+        Assert.True(vParser.Parse(Notice("15 March 2026", "3,75")))
     End Sub
 
     <Fact>

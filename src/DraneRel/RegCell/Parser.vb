@@ -69,7 +69,7 @@ Public Class Parser
             ' Row 1 is the header, so only hits below it count. Entries for one domain must sit in
             ' adjacent rows, because the scan stops at the first row with another domain. The
             ' first row matching both section and key wins.
-            vRow = _wsReplacement.Columns("A:A").Find(Domain).Row
+            vRow = If(_wsReplacement.Columns("A:A").Find(Domain)?.Row, 0)
             If vRow > 1 Then
                 Do While vResult = "" And _wsReplacement.Cells(vRow, 1).Text.ToLower = Domain.ToLower
                     If _wsReplacement.Cells(vRow, 2).Text.ToLower = Section.ToLower And _wsReplacement.Cells(vRow, 3).Text.ToLower = Key.ToLower Then
@@ -101,7 +101,7 @@ Public Class Parser
 
     Private Sub BodyReplacement()
         Dim vRow As Integer
-        vRow = _wsReplacement.Columns("A:A").Find(cBodyDomain).Row
+        vRow = If(_wsReplacement.Columns("A:A").Find(cBodyDomain)?.Row, 0)
         If vRow > 1 Then
             ' As in Replacement, this compare ignores case. Substitutions run in sheet
             ' order, so a later row acts on text already changed by earlier ones.
@@ -189,7 +189,7 @@ Public Class Parser
             Catch
 
             End Try
-            Return aStr.Remove(0, vPrefixStr.Length)
+            Return aStr.Remove(vMatch.Index, vPrefixStr.Length)
         Else
             Return ""
         End If
@@ -214,7 +214,7 @@ Public Class Parser
         vComma = _wsData.Cells(_rowTemplate, cFloatFormatColumn).Value
         ' For example, with "," in the template and "." as the current separator, "12,50" becomes
         ' "12.50" and parses as 12.5.
-        vStr = vStr.Replace(vComma, System.Globalization.CultureInfo.CurrentCulture.NumberFormat.CurrencyDecimalSeparator)
+        If vComma <> "" Then vStr = vStr.Replace(vComma, System.Globalization.CultureInfo.CurrentCulture.NumberFormat.CurrencyDecimalSeparator)
         Return Convert.ToDouble(vStr)
     End Function
 
