@@ -146,7 +146,7 @@ Public Class Parser
     Private Function IsTemplateMatch(ByVal aRow As Integer) As Boolean
         Dim vMatch As Boolean = False
         Dim vRegExpMatch As MatchCollection = RegExpEval(_wsData.Cells(aRow, cKeyPhraseColumn).Text)
-        Dim aTmp As String
+        Dim vDateRegExp As String
         Dim i As Integer
 
         Dim vIsTemplateMatch As Boolean = vRegExpMatch.Count <> 0
@@ -154,9 +154,9 @@ Public Class Parser
             ' Without a date pattern, or when it finds nothing, the template is checked against
             ' today.
             _date = Date.Today
-            aTmp = RegExpExtract(_wsData.Cells(aRow, cDateColumn).Text, i)
-            If aTmp <> "" Then
-                vRegExpMatch = RegExpEval(aTmp)
+            vDateRegExp = RegExpExtract(_wsData.Cells(aRow, cDateColumn).Text, i)
+            If vDateRegExp <> "" Then
+                vRegExpMatch = RegExpEval(vDateRegExp)
                 If (vRegExpMatch.Count > i) Then _date = RegExpMatchToDate(vRegExpMatch, i)
             End If
             Dim vDate1 As Date = _wsData.Cells(aRow, cDate1Column).Value
@@ -232,19 +232,19 @@ Public Class Parser
     End Function
 
     Private Function ProcessCell(ByVal aRow As Integer, ByVal aCol As Integer) As Boolean
-        Dim d As Integer
-        Dim TempStr As String = RegExpExtract(Trim(_wsData.Cells(aRow, aCol).Value), d)
-        If TempStr <> "" Then
-            Dim vRegExpResult As MatchCollection = RegExpEval(TempStr)
+        Dim vItem As Integer
+        Dim vRegExp As String = RegExpExtract(Trim(_wsData.Cells(aRow, aCol).Value), vItem)
+        If vRegExp <> "" Then
+            Dim vRegExpResult As MatchCollection = RegExpEval(vRegExp)
             If (vRegExpResult.Count <> 0) Then
                 Dim vType As String = _wsData.Cells(_rowType, aCol).Value
                 Dim vName As String = _wsData.Cells(_rowName, aCol).Value
                 Try
                     ' An item index past the last match throws and is caught below, which clears
                     ' the cell.
-                    If vType = cTypeDate Then _wsData.Cells(aRow, aCol) = RegExpMatchToDate(vRegExpResult, d)
-                    If vType = cTypeFloat Then _wsData.Cells(aRow, aCol) = RegExpMatchToFloat(vRegExpResult, d)
-                    If vType = cTypeString Then _wsData.Cells(aRow, aCol) = RegExpMatchToString(vRegExpResult, d)
+                    If vType = cTypeDate Then _wsData.Cells(aRow, aCol) = RegExpMatchToDate(vRegExpResult, vItem)
+                    If vType = cTypeFloat Then _wsData.Cells(aRow, aCol) = RegExpMatchToFloat(vRegExpResult, vItem)
+                    If vType = cTypeString Then _wsData.Cells(aRow, aCol) = RegExpMatchToString(vRegExpResult, vItem)
                     ' The lookup uses the column name as section and the displayed cell text as
                     ' key.
                     Dim rpl As String = Replacement(cFieldDomain, vName, _wsData.Cells(aRow, aCol).Text)
