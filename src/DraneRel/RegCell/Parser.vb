@@ -140,7 +140,7 @@ Public Class Parser
     End Function
 
     Private Function IsTemplate(ByVal aRow As Integer) As Boolean
-        Return cTemplateSign = _wsData.Cells(aRow, 1).Value
+        Return cTemplateSign = _wsData.Cells(aRow, cSignColumn).Value
     End Function
 
     Private Function IsTemplateMatch(ByVal aRow As Integer) As Boolean
@@ -174,7 +174,7 @@ Public Class Parser
         _wsData.Rows(aDstRow).Insert(XlInsertShiftDirection.xlShiftDown)
         _range = _wsData.Rows(aDstRow)
         _wsData.Rows(aSrcRow).Copy(_range)
-        _wsData.Cells(aDstRow, 1) = cRecordSign
+        _wsData.Cells(aDstRow, cSignColumn) = cRecordSign
     End Sub
 
     Private Function RegExpExtract(ByVal aStr As String, ByRef aItem As Integer) As String
