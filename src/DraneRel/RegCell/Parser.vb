@@ -37,8 +37,6 @@ Public Class Parser
     Const cBodyDomain As String = "body"
     Const cFieldDomain As String = "field"
 
-    Dim _range As Range
-
     Dim _date As Date
     Dim _match As Boolean
     Dim _rowType As Integer
@@ -85,13 +83,11 @@ Public Class Parser
 
     Default Public Property Options(ByVal Name As String) As String
         Get
-            _range = _wsOptions.Columns("A:A").Find(Name)
-            Return _wsOptions.Cells(_range.Row, 2).Value
+            Return _wsOptions.Cells(_wsOptions.Columns("A:A").Find(Name).Row, 2).Value
         End Get
 
         Set(ByVal value As String)
-            _range = _wsOptions.Columns("A:A").Find(Name)
-            _wsOptions.Cells(_range.Row, 2) = value
+            _wsOptions.Cells(_wsOptions.Columns("A:A").Find(Name).Row, 2) = value
         End Set
     End Property
 
@@ -172,8 +168,7 @@ Public Class Parser
         ' The insert happens before the copy so the copy lands on a fresh row. Rows at or below
         ' aDstRow move down one, so aSrcRow must be above aDstRow to still point at the template.
         _wsData.Rows(aDstRow).Insert(XlInsertShiftDirection.xlShiftDown)
-        _range = _wsData.Rows(aDstRow)
-        _wsData.Rows(aSrcRow).Copy(_range)
+        _wsData.Rows(aSrcRow).Copy(_wsData.Rows(aDstRow))
         _wsData.Cells(aDstRow, cSignColumn) = cRecordSign
     End Sub
 
